@@ -1,0 +1,4 @@
+Partial Public Class FrmTest
+    Inherits DevExpress.XtraEditors.XtraForm
+
+End Class
