@@ -265,3 +265,195 @@ Class NavItem
         End If
     End Sub
 End Class
+
+''' Glyph in its role's colour on that role's tint, in a circle or a rounded square.
+Class IconBox
+    Inherits Control
+    Public Property Glyph As String = ""
+    Public Property Role As String = "accent"
+    Public Property Circle As Boolean = False
+    Public Property StrokeWidth As Single = 2.0F
+    ''' The glyph's share of the box's shorter side.
+    Public Property GlyphScale As Single = 0.6F
+
+    Public Sub New()
+        SetStyle(ControlStyles.AllPaintingInWmPaint Or ControlStyles.UserPaint _
+                 Or ControlStyles.OptimizedDoubleBuffer Or ControlStyles.ResizeRedraw, True)
+    End Sub
+
+    Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
+        Dim T As UiTheme = UiTheme.Current
+        Dim G As Graphics = e.Graphics
+        G.Clear(If(Parent Is Nothing, T.Bg, Parent.BackColor))
+        G.SmoothingMode = SmoothingMode.AntiAlias
+        Dim Box As New RectangleF(0, 0, Me.Width - 1, Me.Height - 1)
+        Using Bg As New SolidBrush(T.RoleBack(Me.Role))
+            If Me.Circle Then
+                G.FillEllipse(Bg, Box)
+            Else
+                ' A quarter of the side rounds the square without turning it into a circle.
+                Using Path As GraphicsPath = Gfx.RoundRect(Box, Math.Min(Me.Width, Me.Height) / 4.0F)
+                    G.FillPath(Bg, Path)
+                End Using
+            End If
+        End Using
+        Dim S As Single = Math.Min(Me.Width, Me.Height) * Me.GlyphScale
+        Gfx.DrawGlyph(G, Me.Glyph, New RectangleF((Me.Width - S) / 2, (Me.Height - S) / 2, S, S), T.Role(Me.Role), Me.StrokeWidth)
+    End Sub
+End Class
+
+''' Small rounded badge: its text in its role's colour on that role's tint.
+Class Pill
+    Inherits Control
+    Public Property Role As String = "info"
+
+    Public Sub New()
+        SetStyle(ControlStyles.AllPaintingInWmPaint Or ControlStyles.UserPaint _
+                 Or ControlStyles.OptimizedDoubleBuffer Or ControlStyles.ResizeRedraw, True)
+    End Sub
+
+    Protected Overrides Sub OnTextChanged(ByVal e As EventArgs)
+        Invalidate() : MyBase.OnTextChanged(e)
+    End Sub
+
+    Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
+        Dim T As UiTheme = UiTheme.Current
+        Dim G As Graphics = e.Graphics
+        G.Clear(If(Parent Is Nothing, T.Bg, Parent.BackColor))
+        G.SmoothingMode = SmoothingMode.AntiAlias
+        ' Half the height as radius gives fully round ends.
+        Using Path As GraphicsPath = Gfx.RoundRect(New RectangleF(0, 0, Me.Width - 1, Me.Height - 1), Me.Height / 2.0F),
+                    Bg As New SolidBrush(T.RoleBack(Me.Role))
+            G.FillPath(Bg, Path)
+        End Using
+        TextRenderer.DrawText(G, Me.Text, Gfx.UiFont(7.5F, "bold"), Me.ClientRectangle, T.Role(Me.Role),
+                              TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter Or TextFormatFlags.NoPrefix)
+    End Sub
+End Class
+
+''' The setup wizard's three steps, the current one marked and the ones before it done.
+Class StepBar
+    Inherits Control
+    Private Shared ReadOnly Steps As String() = {"Where to save", "What to back up", "When to back up"}
+    Private _Current As Integer
+
+    Public Property Current As Integer
+        Get
+            Return _Current
+        End Get
+        Set(ByVal V As Integer)
+            _Current = V : Invalidate()
+        End Set
+    End Property
+
+    Public Sub New()
+        SetStyle(ControlStyles.AllPaintingInWmPaint Or ControlStyles.UserPaint _
+                 Or ControlStyles.OptimizedDoubleBuffer Or ControlStyles.ResizeRedraw, True)
+        Height = 32
+    End Sub
+
+    Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
+        Dim T As UiTheme = UiTheme.Current
+        Dim G As Graphics = e.Graphics
+        G.Clear(If(Parent Is Nothing, T.Bg, Parent.BackColor))
+        G.SmoothingMode = SmoothingMode.AntiAlias
+        ' Each step owns a third of the width: a 26 px dot, its name, then a line to the next step.
+        Dim Part As Single = Me.Width / 3.0F
+        Dim Dot As Single = 26.0F
+        Dim Y As Single = (Me.Height - Dot) / 2
+        For I As Integer = 0 To 2
+            Dim X As Single = I * Part
+            Dim DotBox As New RectangleF(X, Y, Dot, Dot)
+            Dim Reached As Boolean = I <= Me.Current
+            If Reached Then
+                Using B As New LinearGradientBrush(DotBox, T.A1, T.A2, LinearGradientMode.ForwardDiagonal)
+                    G.FillEllipse(B, DotBox)
+                End Using
+            Else
+                Using B As New SolidBrush(T.Surface2), Pn As New Pen(T.Border, 1.5F)
+                    G.FillEllipse(B, DotBox)
+                    G.DrawEllipse(Pn, DotBox)
+                End Using
+            End If
+            If I < Me.Current Then
+                Gfx.DrawGlyph(G, "check", New RectangleF(X + 5, Y + 5, Dot - 10, Dot - 10), T.OnAccent, 3.0F)
+            Else
+                TextRenderer.DrawText(G, CStr(I + 1), Gfx.UiFont(9.0F, "bold"), Rectangle.Round(DotBox),
+                                      If(Reached, T.OnAccent, T.Muted), TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter)
+            End If
+            Dim F As Font = Gfx.UiFont(10.0F, If(I = Me.Current, "semibold", ""))
+            Dim NameW As Integer = TextRenderer.MeasureText(Steps(I), F).Width
+            TextRenderer.DrawText(G, Steps(I), F, New Rectangle(CInt(X + Dot + 8), 0, NameW, Me.Height),
+                                  If(Reached, T.Text, T.Muted), TextFormatFlags.VerticalCenter Or TextFormatFlags.NoPrefix)
+            If I < 2 Then
+                ' The line runs from after the name to 12 px before the next dot, accent once that step is reached.
+                Dim LineX As Single = X + Dot + 8 + NameW + 12
+                Using Pn As New Pen(If(I < Me.Current, T.A2, T.Border), 2.0F)
+                    If LineX < X + Part - 12 Then G.DrawLine(Pn, LineX, Me.Height / 2.0F, X + Part - 12, Me.Height / 2.0F)
+                End Using
+            End If
+        Next
+    End Sub
+End Class
+
+''' Clickable drive card of the setup wizard: glyph, title, detail and a usage bar.
+Class DriveCard
+    Inherits FlatControl
+    Public Property Glyph As String = "disk"
+    Public Property Title As String = ""
+    Public Property Detail As String = ""
+    ''' Share of the drive in use, 0 to 1; negative draws no bar.
+    Public Property UsedRatio As Double = -1.0
+    Public Property TargetPath As String = ""
+    Private _Selected As Boolean
+
+    Public Property Selected As Boolean
+        Get
+            Return _Selected
+        End Get
+        Set(ByVal V As Boolean)
+            _Selected = V : Invalidate()
+        End Set
+    End Property
+
+    Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
+        Dim T As UiTheme = UiTheme.Current
+        Dim G As Graphics = e.Graphics
+        G.Clear(BackFill())
+        G.SmoothingMode = SmoothingMode.AntiAlias
+        ' Filled and outlined like a selected RoundPanel; hover gets half the selected tint.
+        Dim Fill As Color = If(Me.Selected, T.NavActive, If(Me.Hover, Gfx.Blend(T.NavActive, T.Surface, 0.5), T.Surface))
+        Using Path As GraphicsPath = Gfx.RoundRect(New RectangleF(0.5F, 0.5F, Me.Width - 1.5F, Me.Height - 1.5F), 10),
+                    Bg As New SolidBrush(Fill),
+                    Pn As New Pen(If(Me.Selected, T.A2, T.Border), If(Me.Selected, 1.5F, 1.0F))
+            G.FillPath(Bg, Path)
+            G.DrawPath(Pn, Path)
+        End Using
+        ' A 40 px tinted square holds the glyph, 14 px in from the left and centred in height.
+        Dim IconRect As New RectangleF(14, (Me.Height - 40) / 2.0F, 40, 40)
+        Using IconPath As GraphicsPath = Gfx.RoundRect(IconRect, 10), IconBg As New SolidBrush(T.RoleBack("accent"))
+            G.FillPath(IconBg, IconPath)
+        End Using
+        Gfx.DrawGlyph(G, Me.Glyph, RectangleF.Inflate(IconRect, -9, -9), T.AccentText, 2.0F)
+        Dim TextX As Integer = 66
+        Dim TextW As Integer = Math.Max(10, Me.Width - TextX - 14)
+        Dim HasBar As Boolean = Me.UsedRatio >= 0
+        ' Title 20 and detail 18 high; with the bar (6 high, 4 gap) the block is 48, else 38.
+        Dim Top As Integer = (Me.Height - If(HasBar, 48, 38)) \ 2
+        Dim Flags As TextFormatFlags = TextFormatFlags.VerticalCenter Or TextFormatFlags.EndEllipsis Or TextFormatFlags.NoPrefix
+        TextRenderer.DrawText(G, Me.Title, Gfx.UiFont(10.5F, "semibold"), New Rectangle(TextX, Top, TextW, 20), T.Text, Flags)
+        TextRenderer.DrawText(G, Me.Detail, Gfx.UiFont(9.0F), New Rectangle(TextX, Top + 20, TextW, 18), T.Muted, Flags)
+        If HasBar Then
+            Dim Bar As New RectangleF(TextX, Top + 42, TextW, 6)
+            Using Track As GraphicsPath = Gfx.RoundRect(Bar, 3), TrackBg As New SolidBrush(T.Border)
+                G.FillPath(TrackBg, Track)
+            End Using
+            ' The used part is at least one bar height wide so a nearly empty drive still shows a dot.
+            Dim UsedW As Single = Math.Max(6.0F, CSng(Bar.Width * Math.Min(1.0, Me.UsedRatio)))
+            Using Used As GraphicsPath = Gfx.RoundRect(New RectangleF(Bar.X, Bar.Y, UsedW, Bar.Height), 3),
+                        UsedBg As New LinearGradientBrush(Bar, T.A1, T.A2, LinearGradientMode.Horizontal)
+                G.FillPath(UsedBg, Used)
+            End Using
+        End If
+    End Sub
+End Class

@@ -200,7 +200,7 @@ Partial Public Class FrmTest
         Dim OpenItem = Menu.Items.Add("Open", Nothing, AddressOf TrayOpen_Click)
         OpenItem.Font = New Drawing.Font(OpenItem.Font, Drawing.FontStyle.Bold)
         Menu.Items.Add("Backup Now", Nothing, AddressOf TrayBackupNow_Click)
-        Menu.Items.Add("Open Backup Folder", Nothing, AddressOf OpenBackupFolder)
+        Menu.Items.Add("Open Backup Folder", Nothing, AddressOf OpenBackups)
         Menu.Items.Add("Open Log Folder", Nothing, AddressOf TrayOpenLogs_Click)
         Menu.Items.Add(New ToolStripSeparator())
         Menu.Items.Add("Exit", Nothing, AddressOf TrayExit_Click)

@@ -264,7 +264,7 @@ Partial Public Class FrmTest
         ' With no action set, clicking the link does nothing.
         AddHandler StatusLink.Click, Sub() StatusLinkAction?.Invoke()
         BtnBackupNow = New GradientButton With {.Text = "Back up now", .Glyph = "refresh", .Size = New Size(200, 46)}
-        AddHandler BtnBackupNow.Click, Sub() BackupNow()
+        AddHandler BtnBackupNow.Click, Sub() BackupNowClick()
         BtnRestore = New FlatButton With {.Text = "Open backups / Restore", .Glyph = "restore", .Size = New Size(200, 32)}
         AddHandler BtnRestore.Click, Sub() OpenBackups()
 

@@ -9,10 +9,6 @@ Partial Public Class FrmTest
 
     'When the backup started, used to show how long it took
     'The "Back up now" button on the Home page
-
-    'A backup copies folders, so it needs some free space.
-    'This is the minimum free space we want left before recommending a drive.
-    Const MinFreeForBackup As Long = 5L * 1024L * 1024L * 1024L 'a few GB
 #End Region
 
 #Region "Setup wizard - new users"
@@ -73,6 +69,30 @@ Partial Public Class FrmTest
         Me.Controls.Add(WizardPanel)
     End Sub
 
+    'Places the wizard in a centred column at most 720 px wide: logo, heading and intro at the top,
+    'the step bar, the step pages, and the skip link, error text, Back and Next along the bottom.
+    Private Sub LayoutSetupWizard()
+        ' The parts without a field of their own, in the order BuildSetupWizard adds them
+        Dim Logo As Control = WizardPanel.Controls(0)
+        Dim Heading As Control = WizardPanel.Controls(1)
+        Dim Intro As Control = WizardPanel.Controls(2)
+        Dim PagesHost As Control = WizardPanel.Controls(4)
+        Dim SkipLink As Control = WizardPanel.Controls(5)
+        Dim ColW As Integer = Math.Max(300, Math.Min(720, WizardPanel.ClientSize.Width - 80))
+        Dim X As Integer = (WizardPanel.ClientSize.Width - ColW) \ 2
+        Logo.SetBounds(X, 28, 52, 52)
+        Heading.SetBounds(X + 66, 24, ColW - 66, 34)
+        Intro.SetBounds(X + 66, 58, ColW - 66, 22)
+        WizStepBar.SetBounds(X, 104, ColW, 32)
+        ' The bottom bar is as high as Next, 24 px above the bottom edge.
+        Dim BarY As Integer = WizardPanel.ClientSize.Height - 24 - BtnWizNext.Height
+        PagesHost.SetBounds(X, 156, ColW, Math.Max(0, BarY - 16 - 156))
+        BtnWizNext.Location = New Point(X + ColW - BtnWizNext.Width, BarY)
+        BtnWizBack.Location = New Point(BtnWizNext.Left - 12 - BtnWizBack.Width, BarY + (BtnWizNext.Height - BtnWizBack.Height) \ 2)
+        SkipLink.SetBounds(X, BarY, 200, BtnWizNext.Height)
+        WizError.SetBounds(SkipLink.Right + 12, BarY, Math.Max(0, BtnWizBack.Left - 12 - SkipLink.Right - 12), BtnWizNext.Height)
+    End Sub
+
     'Shows only the current step, updates next button text and hides back on the first step
     Private Sub ShowWizStep()
         ' There are exactly three steps, indexed 0 to 2, and only the current one is visible.
@@ -130,6 +150,17 @@ Partial Public Class FrmTest
         ' Case 2 exits before this line, so WizStep never goes past 2.
         WizStep += 1
         ShowWizStep()
+    End Sub
+
+    Private Sub WizBack_Click(sender As Object, e As EventArgs)
+        If WizStep > 0 Then WizStep -= 1
+        ShowWizStep()
+    End Sub
+
+    '"Skip, I'll set it up later": back to the main window, where the Home card offers "Start setup"
+    Private Sub SkipSetup(sender As Object, e As EventArgs)
+        HideSetupWizard()
+        ShowPage("Home")
     End Sub
 
     'saving the settings, creating backup folder and runs the first backup
@@ -238,12 +269,46 @@ Partial Public Class FrmTest
         Return P
     End Function
 
+    'Step 1 fills the page width: the drive cards two to a row, the typed path with the browse
+    'button at its right, the path check below it, then the tip.
+    Private Sub LayoutWizStep1(sender As Object, e As EventArgs)
+        Dim P As Control = CType(sender, Control)
+        Dim W As Integer = P.ClientSize.Width
+        ' The controls around WizPath, in the order BuildWizStep1 adds them
+        Dim I As Integer = P.Controls.GetChildIndex(WizPath)
+        Dim Heading As Control = P.Controls(I - 2)
+        Dim Intro As Control = P.Controls(I - 1)
+        Dim BrowseBtn As Control = P.Controls(I + 1)
+        Dim Tip As Control = P.Controls(I + 3)
+        Heading.SetBounds(0, 0, W, 30)
+        Intro.SetBounds(0, 32, W, 22)
+        Dim Y As Integer = 68
+        Dim CardW As Integer = If(DriveCards.Count > 1, (W - 12) \ 2, W)
+        For N As Integer = 0 To DriveCards.Count - 1
+            DriveCards(N).SetBounds((N Mod 2) * (CardW + 12), Y + (N \ 2) * (DriveCards(N).Height + 12), CardW, DriveCards(N).Height)
+        Next
+        If DriveCards.Count > 0 Then Y = DriveCards.Last().Bottom + 16
+        WizPath.SetBounds(0, Y, Math.Max(0, W - BrowseBtn.Width - 10), BrowseBtn.Height)
+        BrowseBtn.Location = New Point(W - BrowseBtn.Width, Y)
+        WizPathCheck.SetBounds(0, Y + BrowseBtn.Height + 6, W, 22)
+        ' The tip's text fills it with 14 px sides and 8 px above and below.
+        Tip.SetBounds(0, WizPathCheck.Bottom + 12, W, 52)
+        Tip.Controls(0).SetBounds(14, 8, Math.Max(0, W - 28), 36)
+    End Sub
+
+    'Step 1 "Choose another folder…": the chosen folder becomes the backup folder
+    Private Sub BrowseForWizardPath(sender As Object, e As EventArgs)
+        Using Dlg As New FolderBrowserDialog() With {.Description = "Choose where to save your backups"}
+            If Dlg.ShowDialog(Me) = DialogResult.OK Then SelectWizPath(Dlg.SelectedPath)
+        End Using
+    End Sub
+
     'Finds the drives a backup could live on : item1 glyph, item2 title, item3 description, item4 usage, item5 target backup path
     Private Shared Function GetDriveChoices() As List(Of Tuple(Of String, String, String, Double, String))
 
-        ' This is the Windows drive root, such as "C:\". It has the same form as DriveInfo.Name,
-        ' so the two can be compared directly.
-        Dim SystemDrive As String = System.IO.Path.GetPathRoot(Environment.SystemDirectory)
+        ' This is the Windows drive root, such as "C:\", or "/" under Mono, where SystemDirectory is
+        ' empty. It has the same form as DriveInfo.Name, so the two can be compared directly.
+        Dim SystemDrive As String = System.IO.Path.GetPathRoot(If(Environment.SystemDirectory = "", "/", Environment.SystemDirectory))
 
         Dim Spare As New List(Of Tuple(Of String, String, String, Double, String))
         Dim ExternalDrives As New List(Of Tuple(Of String, String, String, Double, String))
@@ -344,7 +409,7 @@ Partial Public Class FrmTest
            P.StartsWith(OneDrive, StringComparison.OrdinalIgnoreCase) Then
                 WarnLevel = "ok"
                 Text = "Your backups will also be copied to the cloud by OneDrive."
-            ElseIf String.Equals(Root, System.IO.Path.GetPathRoot(Environment.SystemDirectory),
+            ElseIf String.Equals(Root, System.IO.Path.GetPathRoot(If(Environment.SystemDirectory = "", "/", Environment.SystemDirectory)),
                            StringComparison.OrdinalIgnoreCase) Then
                 WarnLevel = "warn"
                 Text = "This is the same disk as Windows. A second disk or a USB drive is safer."
@@ -398,6 +463,38 @@ Partial Public Class FrmTest
         RefreshWizExtraList()
         Return P
     End Function
+
+    'Step 2 fills the page width: one line per suggested folder (its box, then its path), the
+    'other folders' list taking the height left and the add button at the bottom.
+    Private Sub LayoutWizStep2(sender As Object, e As EventArgs)
+        Dim P As Control = CType(sender, Control)
+        Dim W As Integer = P.ClientSize.Width
+        P.Controls(0).SetBounds(0, 0, W, 30)
+        P.Controls(1).SetBounds(0, 32, W, 22)
+        Dim Y As Integer = 66
+        For Each C As Control In SuggestChecks
+            C.SetBounds(0, Y, 200, 28)
+            ' Each box's path label is added right after it.
+            P.Controls(P.Controls.GetChildIndex(C) + 1).SetBounds(210, Y, Math.Max(0, W - 210), 28)
+            Y += 32
+        Next
+        ' The "Other folders" heading comes just before the list and the add button just after it.
+        Dim I As Integer = P.Controls.GetChildIndex(WizExtraList)
+        P.Controls(I - 1).SetBounds(0, Y + 12, W, 24)
+        Dim AddBtn As Control = P.Controls(I + 1)
+        AddBtn.SetBounds(0, P.ClientSize.Height - AddBtn.Height, W, AddBtn.Height)
+        WizExtraList.SetBounds(0, Y + 40, W, Math.Max(0, AddBtn.Top - 8 - (Y + 40)))
+    End Sub
+
+    'Step 2 "Add another folder…": each folder is listed once
+    Private Sub AddWizExtraFolder(sender As Object, e As EventArgs)
+        Using Dlg As New FolderBrowserDialog() With {.Description = "Choose a folder to back up", .ShowNewFolderButton = False}
+            If Dlg.ShowDialog(Me) <> DialogResult.OK Then Exit Sub
+            If WizExtraFolders.Any(Function(F) SamePath(F, Dlg.SelectedPath)) Then Exit Sub
+            WizExtraFolders.Add(Dlg.SelectedPath)
+        End Using
+        RefreshWizExtraList()
+    End Sub
 
     'Every folder which are choosed for backup
     Private Function WizSelectedFolders() As List(Of String)
@@ -530,6 +627,33 @@ Partial Public Class FrmTest
         UpdateScheduleCards()
         Return P
     End Function
+
+    'Step 3 fills the page width: the two option cards, the start-with-Windows box and the note.
+    Private Sub LayoutWizStep3(sender As Object, e As EventArgs)
+        Dim P As Control = CType(sender, Control)
+        Dim W As Integer = P.ClientSize.Width
+        P.Controls(0).SetBounds(0, 0, W, 30)
+        P.Controls(1).SetBounds(0, 32, W, 22)
+        OptDaily.SetBounds(0, 68, W, 80)
+        OptHours.SetBounds(0, OptDaily.Bottom + 12, W, 80)
+        WizStartWin.SetBounds(0, OptHours.Bottom + 16, W, 28)
+        ' The retention note is added right after the box.
+        P.Controls(P.Controls.GetChildIndex(WizStartWin) + 1).SetBounds(0, WizStartWin.Bottom + 6, W, 22)
+        For Each Opt As RoundPanel In {OptDaily, OptHours}
+            ' After the radio and its note come the value controls ("at" time, or "every" hours
+            ' "hours"), placed right to left at the card's right, centred in its height.
+            Dim X As Integer = Opt.ClientSize.Width - 16
+            For N As Integer = Opt.Controls.Count - 1 To 2 Step -1
+                Dim C As Control = Opt.Controls(N)
+                Dim CW As Integer = If(TypeOf C Is Label, 46, If(C Is WizTime, 100, 70))
+                X -= CW
+                C.SetBounds(X, (Opt.ClientSize.Height - 30) \ 2, CW, 30)
+                X -= 6
+            Next
+            Opt.Controls(0).SetBounds(16, 12, Math.Max(0, X - 22), 28)
+            Opt.Controls(1).SetBounds(42, 42, Math.Max(0, X - 48), 22)
+        Next
+    End Sub
 
     Private Shared Function NewRadio(Caption As String) As DevExpress.XtraEditors.CheckEdit
         Dim C As New DevExpress.XtraEditors.CheckEdit()

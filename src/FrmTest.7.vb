@@ -564,7 +564,7 @@ Partial Public Class FrmTest
                             Where(Function(F) Not String.IsNullOrWhiteSpace(F) AndAlso Path.IsPathRooted(F)).
                             Select(Function(F) NormalizeDir(F)).
                             Distinct(StringComparer.OrdinalIgnoreCase)
-            For Each Location In Locations
+            For Each Location As String In Locations
                 DeleteOldItems(Location, "^Backup\.(\d{4}-\d{2}-\d{2})(?:_\d{4})?(?:_\d+)?\.zip$", False, CutOff, 3, True)
             Next
             ' Date-named backup folders and SQLDATA folders in the main folder are also pruned
