@@ -70,7 +70,8 @@ Partial Public Class FrmTest
     End Sub
 
     'Places the wizard in a centred column at most 720 px wide: logo, heading and intro at the top,
-    'the step bar, the step pages, and the skip link, error text, Back and Next along the bottom.
+    'the step bar, the step pages, the error text on its own line above the bottom bar, and the
+    'skip link, Back and Next along the bottom.
     Private Sub LayoutSetupWizard()
         ' The parts without a field of their own, in the order BuildSetupWizard adds them
         Dim Logo As Control = WizardPanel.Controls(0)
@@ -80,17 +81,18 @@ Partial Public Class FrmTest
         Dim SkipLink As Control = WizardPanel.Controls(5)
         Dim ColW As Integer = Math.Max(300, Math.Min(720, WizardPanel.ClientSize.Width - 80))
         Dim X As Integer = (WizardPanel.ClientSize.Width - ColW) \ 2
-        Logo.SetBounds(X, 28, 52, 52)
-        Heading.SetBounds(X + 66, 24, ColW - 66, 34)
-        Intro.SetBounds(X + 66, 58, ColW - 66, 22)
-        WizStepBar.SetBounds(X, 104, ColW, 32)
+        Logo.SetBounds(X, 24, 48, 48)
+        Heading.SetBounds(X + 62, 20, ColW - 62, 34)
+        Intro.SetBounds(X + 62, 54, ColW - 62, 22)
+        WizStepBar.SetBounds(X, 92, ColW, 32)
         ' The bottom bar is as high as Next, 24 px above the bottom edge.
         Dim BarY As Integer = WizardPanel.ClientSize.Height - 24 - BtnWizNext.Height
-        PagesHost.SetBounds(X, 156, ColW, Math.Max(0, BarY - 16 - 156))
+        WizError.SetBounds(X, BarY - 28, ColW, 24)
+        PagesHost.SetBounds(X, 140, ColW, Math.Max(0, WizError.Top - 6 - 140))
         BtnWizNext.Location = New Point(X + ColW - BtnWizNext.Width, BarY)
         BtnWizBack.Location = New Point(BtnWizNext.Left - 12 - BtnWizBack.Width, BarY + (BtnWizNext.Height - BtnWizBack.Height) \ 2)
-        SkipLink.SetBounds(X, BarY, 200, BtnWizNext.Height)
-        WizError.SetBounds(SkipLink.Right + 12, BarY, Math.Max(0, BtnWizBack.Left - 12 - SkipLink.Right - 12), BtnWizNext.Height)
+        ' The link is only as wide as its text, so only the text is clickable.
+        SkipLink.SetBounds(X, BarY, TextRenderer.MeasureText(SkipLink.Text, SkipLink.Font).Width + 4, BtnWizNext.Height)
     End Sub
 
     'Shows only the current step, updates next button text and hides back on the first step

@@ -6,20 +6,26 @@ Partial Public Class FrmTest
     ''' or pill, keeps the place it was built at; the row's labels not named in OwnWidth are its
     ''' text, stacked in the middle LineGap apart and filling the width left over. The controls in
     ''' AtRightEdge sit at the right edge and the other OwnWidth controls just left of them, each
-    ''' keeping its width (a label widened to its text) and centred in height, ColumnGap apart.
+    ''' keeping its width and centred in height, ColumnGap apart. A label at the right edge takes
+    ''' half the width after the leading control instead, as its text can change later (a
+    ''' destination's state), and any other label is widened to its text.
     ''' </summary>
     Private Sub LayoutColumns(ByVal Row As Control, ByVal OwnWidth As Control(), ByVal ColumnGap As Integer, ByVal LineGap As Integer, ByVal AtRightEdge As Control())
         Dim H As Integer = Row.ClientSize.Height
         Dim Leading As Control = Row.Controls(0)
+        Dim TextX As Integer = Leading.Right + 2 * ColumnGap
         ' Right to left: the edge controls first, then the other own-width columns.
         Dim RightX As Integer = Row.ClientSize.Width
         For Each C As Control In AtRightEdge.Reverse().Concat(OwnWidth.Except(AtRightEdge).Where(Function(X) X IsNot Leading).Reverse())
-            If TypeOf C Is Label Then C.Width = Math.Max(C.Width, TextRenderer.MeasureText(C.Text, C.Font).Width + 4)
+            If TypeOf C Is Label AndAlso AtRightEdge.Contains(C) Then
+                C.Width = Math.Max(0, (Row.ClientSize.Width - TextX) \ 2)
+            ElseIf TypeOf C Is Label Then
+                C.Width = Math.Max(C.Width, TextRenderer.MeasureText(C.Text, C.Font).Width + 4)
+            End If
             RightX -= C.Width
             C.Location = New Point(RightX, (H - C.Height) \ 2)
             RightX -= ColumnGap
         Next
-        Dim TextX As Integer = Leading.Right + 2 * ColumnGap
         Dim Lines As List(Of Label) = Row.Controls.OfType(Of Label)().Where(Function(L) Not OwnWidth.Contains(L)).ToList()
         ' A label needs a few pixels over its font's height or it draws no text.
         Dim Y As Integer = (H - Lines.Sum(Function(L) L.Font.Height + 3) - LineGap * (Lines.Count - 1)) \ 2

@@ -371,6 +371,9 @@ Namespace DevExpress.XtraEditors
                     Inner.BackColor = Back
                     Inner.ForeColor = Fore
                 End If
+            ElseIf Fore.IsEmpty AndAlso Back.A = 255 AndAlso Back.GetBrightness() < 0.5F Then
+                ' With no skin to pick the text colour, a dark background gets light text.
+                Fore = Color.White
             End If
             If Back.IsEmpty Then ResetBackColor() Else BackColor = Back
             If Fore.IsEmpty Then ResetForeColor() Else ForeColor = Fore
@@ -392,7 +395,7 @@ Namespace DevExpress.XtraEditors
 
         Protected Overrides Sub OnFontChanged(e As EventArgs)
             MyBase.OnFontChanged(e)
-            If FitsFont Then Height = FitHeight()
+            If Props IsNot Nothing AndAlso FitsFont Then Height = FitHeight()
         End Sub
 
         Protected Overrides Sub OnLayout(e As LayoutEventArgs)

@@ -17,9 +17,7 @@ Namespace DevExpress.XtraEditors
 
     Public Enum FormBorderEffect
         [Default]
-        None
         Shadow
-        Glow
     End Enum
 
     Public Class XtraForm

@@ -252,9 +252,9 @@ Namespace DevExpress.XtraGrid.Views.Grid
         End Function
 
         Private Sub Grid_CurrentCellChanged(sender As Object, e As EventArgs)
-            Console.WriteLine("DBG current=" & If(Grid.CurrentCell Is Nothing, "none", Grid.CurrentCell.RowIndex.ToString()) & " loading=" & Loading & " focus=" & Grid.ContainsFocus & " handle=" & FocusedHandle)
             If Loading OrElse Grid.CurrentCell Is Nothing Then Exit Sub
-            If Grid.ContainsFocus Then
+            ' Mono moves the row on a click before the grid takes the focus, hence the mouse test.
+            If Grid.ContainsFocus OrElse Control.MouseButtons <> MouseButtons.None Then
                 ' The user moved to another row (click, arrow keys, or sorting).
                 ChangeFocus(Grid.CurrentCell.RowIndex)
             ElseIf Grid.CurrentCell.RowIndex <> FocusedHandle AndAlso Grid.IsHandleCreated Then

@@ -114,15 +114,12 @@ Namespace DevExpress.Utils
     Public Enum HorzAlignment
         [Default]
         Near
-        Center
         Far
     End Enum
 
     Public Enum FormatType
         None
-        Numeric
         DateTime
-        Custom
     End Enum
 
     Public Class FormatInfo
@@ -132,8 +129,6 @@ Namespace DevExpress.Utils
 
     Public Enum ToolTipAnchor
         [Default]
-        [Object]
-        Cursor
     End Enum
 
     Public Class KeyShortcut

@@ -18,8 +18,10 @@ Public Class ExplorerTests
         Dim Shown As String = Path.Combine(Root, "explorer.log")
         Dim OldDir As String = Environment.CurrentDirectory
         Environment.SetEnvironmentVariable("EXPLORER_LOG", Shown)
-        Environment.CurrentDirectory = "/tmp"
+        Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory
         Try
+            ' Without it the program's error box would stop the test instead of failing it.
+            Assert.True(File.Exists("explorer.exe"))
             Using Form As FrmTest = OpenForm()
                 CallPrivate(Form, "OpenBackups")
                 WaitUntil(Function() File.Exists(Shown) AndAlso New FileInfo(Shown).Length > 0)
