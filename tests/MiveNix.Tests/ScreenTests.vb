@@ -51,6 +51,7 @@ Public Class ScreenTests
             Click(NextButton)
             Assert.Equal("Please enter a full path, for example D:\Backups.", WizError.Text)
             WizPath.Text = MainFolder
+            Assert.DoesNotContain("not valid", CType(GetPrivate(Form, "WizPathCheck"), Control).Text)
             Click(NextButton)
             Assert.Equal(1, GetPrivate(Form, "WizStep"))
             ' step 2: at least one folder
@@ -65,7 +66,8 @@ Public Class ScreenTests
             Click(CType(GetPrivate(Form, "BtnWizBack"), Control))
             Assert.Equal(1, GetPrivate(Form, "WizStep"))
             Click(NextButton)
-            ' step 3: every 3 hours, then Finish & back up now
+            ' step 3: every 3 hours (the two options do not untick each other), then Finish & back up now
+            CType(GetPrivate(Form, "RadioDaily"), CheckEdit).Checked = False
             CType(GetPrivate(Form, "RadioHours"), CheckEdit).Checked = True
             CType(GetPrivate(Form, "WizHours"), SpinEdit).Value = 3
             Click(NextButton)
@@ -183,21 +185,24 @@ Public Class ScreenTests
         SaveSettings(Path.Combine(Root, "Backups"))
         Dim Dropped As String = Directory.CreateDirectory(Path.Combine(Root, "Dropped")).FullName
 
+        ' Each change must save on its own, so the file is read back after each one.
+        Dim Saved As Func(Of ClsSettings) = Function()
+                                                MDL.Setting = Nothing
+                                                MDL.Read()
+                                                Return MDL.Setting
+                                            End Function
         Using Form As FrmTest = OpenForm()
             CType(GetPrivate(Form, "ToggleSwitch2"), ToggleSwitch).IsOn = True
+            Assert.True(Saved().Repeat)
             CType(GetPrivate(Form, "TimeEditEveryTime"), TimeSpanEdit).EditValue = New TimeSpan(2, 30, 0)
+            Assert.Equal("02:30:00", Saved().EveryOrAt)
             CType(GetPrivate(Form, "SpinEditKeepDays"), SpinEdit).Value = 12
+            Assert.Equal(12, Saved().KeepDays)
             CType(GetPrivate(Form, "ChkSkipDevFolders"), CheckEdit).Checked = True
+            Assert.True(Saved().SkipDevFolders)
             Raise(CType(GetPrivate(Form, "BtnBackupFolder"), Control), "OnDragDrop",
                   New DragEventArgs(New DataObject(DataFormats.FileDrop, New String() {Dropped}), 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy))
-
-            MDL.Setting = Nothing
-            MDL.Read()
-            Assert.True(MDL.Setting.Repeat)
-            Assert.Equal("02:30:00", MDL.Setting.EveryOrAt)
-            Assert.Equal(12, MDL.Setting.KeepDays)
-            Assert.True(MDL.Setting.SkipDevFolders)
-            Assert.Equal(Dropped, MDL.Setting.FolderBackup)
+            Assert.Equal(Dropped, Saved().FolderBackup)
         End Using
     End Sub
 

@@ -25,6 +25,7 @@ Public Module TestSupport
         MDL.IsTestRun = True
         MDL.DataFolder = NewTempDir()
         MDL.Setting = Nothing
+        DialogsClosed.Clear()
         Return MDL.DataFolder
     End Function
 
@@ -46,9 +47,31 @@ Public Module TestSupport
     Public Function OpenForm() As FrmTest
         Dim Form As New FrmTest()
         Form.Show()
+        CloseDialogsOf(Form)
         Pump()
         Return Form
     End Function
+
+    ''' <summary>
+    ''' Texts of the dialogs that CloseDialogsOf had to close.
+    ''' </summary>
+    Public DialogsClosed As New List(Of String)
+
+    ''' <summary>
+    ''' A test must never wait on a modal dialog: any other window that opens while the form lives is
+    ''' closed and noted, so the test goes on (and fails on its own checks) instead of hanging.
+    ''' </summary>
+    Private Sub CloseDialogsOf(Form As FrmTest)
+        Dim Guard As New Timer With {.Interval = 300}
+        AddHandler Guard.Tick, Sub()
+                                   For Each Other As Form In Application.OpenForms.Cast(Of Form)().Where(Function(F) F IsNot Form AndAlso F.Modal).ToList()
+                                       DialogsClosed.Add(String.Join(" ", AllTexts(Other)))
+                                       Other.Close()
+                                   Next
+                               End Sub
+        AddHandler Form.Disposed, Sub() Guard.Dispose()
+        Guard.Start()
+    End Sub
 
     Public Function CallPrivate(Target As Object, Name As String, ParamArray Args As Object()) As Object
         Dim Method As MethodInfo = GetType(FrmTest).GetMethods(Flags).First(Function(M) M.Name = Name AndAlso M.GetParameters().Length = Args.Length)
