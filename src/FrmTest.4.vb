@@ -517,7 +517,7 @@ Partial Public Class FrmTest
         CountLabel.TextAlign = ContentAlignment.MiddleRight
         Dim AddBtn As New DashedButton With {.Text = "Add folder", .Glyph = "plus", .Height = 38}
         AddHandler AddBtn.Click, Sub() AddFolderClick()
-        Card.Controls.AddRange(New Control() {TitleLabel, CountLabel, List, AddBtn})
+        Card.Controls.AddRange(New Control() {CountLabel, TitleLabel, List, AddBtn})
         AddHandler Card.Resize, Sub()
                                     TitleLabel.SetBounds(18, 16, Card.ClientSize.Width - 36, 22)
                                     ' Right-aligned 18 px from the edge, matching the title's left

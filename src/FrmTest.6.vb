@@ -604,6 +604,9 @@ Partial Public Class FrmTest
         RadioDaily.Checked = True
         AddHandler RadioDaily.CheckedChanged, AddressOf UpdateScheduleCards
         AddHandler RadioHours.CheckedChanged, AddressOf UpdateScheduleCards
+        ' The two options are a pair: ticking one unticks the other.
+        AddHandler RadioDaily.CheckedChanged, Sub(s As Object, ev As EventArgs) RadioHours.Checked = Not RadioDaily.Checked
+        AddHandler RadioHours.CheckedChanged, Sub(s As Object, ev As EventArgs) RadioDaily.Checked = Not RadioHours.Checked
         'clicking anywhere on the option card selects that option
         AddHandler OptDaily.Click, Sub(s As Object, ev As EventArgs) RadioDaily.Checked = True
         AddHandler OptHours.Click, Sub(s As Object, ev As EventArgs) RadioHours.Checked = True

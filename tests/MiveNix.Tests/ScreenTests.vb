@@ -66,9 +66,9 @@ Public Class ScreenTests
             Click(CType(GetPrivate(Form, "BtnWizBack"), Control))
             Assert.Equal(1, GetPrivate(Form, "WizStep"))
             Click(NextButton)
-            ' step 3: every 3 hours (the two options do not untick each other), then Finish & back up now
-            CType(GetPrivate(Form, "RadioDaily"), CheckEdit).Checked = False
-            CType(GetPrivate(Form, "RadioHours"), CheckEdit).Checked = True
+            ' step 3: every 3 hours instead of daily, then Finish & back up now
+            Click(CType(GetPrivate(Form, "OptHours"), Control))
+            Assert.False(CType(GetPrivate(Form, "RadioDaily"), CheckEdit).Checked)
             CType(GetPrivate(Form, "WizHours"), SpinEdit).Value = 3
             Click(NextButton)
             WaitUntil(Function() Not CBool(GetPrivate(Form, "BackupRunning")))
