@@ -27,8 +27,9 @@ Partial Public Class FrmTest
             RightX -= ColumnGap
         Next
         Dim Lines As List(Of Label) = Row.Controls.OfType(Of Label)().Where(Function(L) Not OwnWidth.Contains(L)).ToList()
-        ' A label needs a few pixels over its font's height or it draws no text.
-        Dim Y As Integer = (H - Lines.Sum(Function(L) L.Font.Height + 3) - LineGap * (Lines.Count - 1)) \ 2
+        ' A label needs a few pixels over its font's height or it draws no text; the first line
+        ' starts below the row's top hairline.
+        Dim Y As Integer = Math.Max(1, (H - Lines.Sum(Function(L) L.Font.Height + 3) - LineGap * (Lines.Count - 1)) \ 2)
         For Each L As Label In Lines
             L.SetBounds(TextX, Y, Math.Max(0, RightX - TextX), L.Font.Height + 3)
             Y = L.Bottom + LineGap
