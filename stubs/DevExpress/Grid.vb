@@ -105,12 +105,10 @@ Namespace DevExpress.XtraGrid.Views.Base
     Public Class FocusedRowChangedEventArgs
         Inherits EventArgs
 
-        Public Sub New(PrevFocusedRowHandle As Integer, FocusedRowHandle As Integer)
-            Me.PrevFocusedRowHandle = PrevFocusedRowHandle
+        Public Sub New(FocusedRowHandle As Integer)
             Me.FocusedRowHandle = FocusedRowHandle
         End Sub
 
-        Public ReadOnly Property PrevFocusedRowHandle As Integer
         Public ReadOnly Property FocusedRowHandle As Integer
     End Class
 
@@ -240,9 +238,8 @@ Namespace DevExpress.XtraGrid.Views.Grid
 
         Private Sub ChangeFocus(Handle As Integer)
             If Handle = FocusedHandle Then Exit Sub
-            Dim Previous As Integer = FocusedHandle
             FocusedHandle = Handle
-            RaiseEvent FocusedRowChanged(Me, New FocusedRowChangedEventArgs(Previous, Handle))
+            RaiseEvent FocusedRowChanged(Me, New FocusedRowChangedEventArgs(Handle))
         End Sub
 
         ''' <summary>The row object shown at that handle, or Nothing.</summary>

@@ -1,14 +1,7 @@
-Imports System.IO.Compression
 Imports System.Windows.Forms
 Imports MiveNix
 
 Public Class BackupTests
-
-    Private Shared Function EntryNames(ZipPath As String) As List(Of String)
-        Using Zip As ZipArchive = ZipFile.OpenRead(ZipPath)
-            Return Zip.Entries.Select(Function(E) E.FullName.Replace("\", "/")).ToList()
-        End Using
-    End Function
 
     <Fact>
     Public Sub BackUpNowZipsEveryFolderIntoEveryDestination()

@@ -20,7 +20,7 @@ Public Class ExplorerTests
         Environment.SetEnvironmentVariable("EXPLORER_LOG", Shown)
         Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory
         Try
-            ' Without it the program's error box would stop the test instead of failing it.
+            ' Without it the program only shows an error box, so the test says so first.
             Assert.True(File.Exists("explorer.exe"))
             Using Form As FrmTest = OpenForm()
                 CallPrivate(Form, "OpenBackups")

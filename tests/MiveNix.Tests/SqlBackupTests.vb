@@ -1,5 +1,4 @@
 Imports System.Diagnostics
-Imports System.IO.Compression
 Imports System.Net
 Imports System.Net.Sockets
 Imports MiveNix
@@ -76,8 +75,6 @@ Public Class SqlBackupTests
 
         Dim ZipPath As String = Directory.GetFiles(MainFolder, "Backup.*.zip").Single()
         Stamp = Path.GetFileNameWithoutExtension(ZipPath).Substring("Backup.".Length)
-        Using Zip As ZipArchive = ZipFile.OpenRead(ZipPath)
-            Return Zip.Entries.Select(Function(E) E.FullName.Replace("\", "/")).Where(Function(N) N.StartsWith("_SQLDATA/") AndAlso N.EndsWith(".bak")).OrderBy(Function(N) N).ToArray()
-        End Using
+        Return EntryNames(ZipPath).Where(Function(N) N.StartsWith("_SQLDATA/") AndAlso N.EndsWith(".bak")).OrderBy(Function(N) N).ToArray()
     End Function
 End Class

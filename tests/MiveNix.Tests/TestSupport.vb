@@ -134,6 +134,15 @@ Public Module TestSupport
         Return Texts
     End Function
 
+    ''' <summary>
+    ''' The entry names of a ZIP, with / between folders.
+    ''' </summary>
+    Public Function EntryNames(ZipPath As String) As List(Of String)
+        Using Zip As IO.Compression.ZipArchive = IO.Compression.ZipFile.OpenRead(ZipPath)
+            Return Zip.Entries.Select(Function(E) E.FullName.Replace("\", "/")).ToList()
+        End Using
+    End Function
+
     Public Function LogText() As String
         Return String.Join(Environment.NewLine, Directory.GetFiles(MDL.LogFolder, "Backup.*.log").Select(Function(F) File.ReadAllText(F)))
     End Function
