@@ -648,6 +648,8 @@ Namespace DevExpress.XtraEditors
                                               If Control.MouseButtons <> MouseButtons.None AndAlso Not Spin.ContainsFocus Then Spin.Focus()
                                               OnEditValueChanged()
                                           End Sub
+            ' Leaving the field takes a typed number as the value (Mono's NumericUpDown can miss it).
+            AddHandler Spin.Leave, Sub() TakeTyped()
             AttachInner(Spin)
             OnPropertiesChanged()
         End Sub
@@ -671,6 +673,13 @@ Namespace DevExpress.XtraEditors
                 Spin.Value = Math.Min(Math.Max(value, Spin.Minimum), Spin.Maximum)
             End Set
         End Property
+
+        ''' <summary>A typed number, rounded to the shown places, becomes the value; any other text gives way to the value.</summary>
+        Private Sub TakeTyped()
+            Dim Typed As Decimal
+            If Decimal.TryParse(Spin.Text, NumberStyles.Number, CultureInfo.CurrentCulture, Typed) Then Value = Math.Round(Typed, Spin.DecimalPlaces)
+            Spin.Text = Spin.Value.ToString("F" & Spin.DecimalPlaces, CultureInfo.CurrentCulture)
+        End Sub
 
         Public Overrides Property EditValue As Object
             Get
