@@ -32,7 +32,7 @@ Partial Public Class FrmTest
     Private HistoryColumns As Tuple(Of String, String, Integer)() = {
         Tuple.Create("StartText", "Date", 130),
         Tuple.Create("Result", "Result", 80),
-        Tuple.Create("DurationText", "Duration", LogKeepDays),
+        Tuple.Create("DurationText", "Duration", 90),
         Tuple.Create("Folders", "Folders", 60),
         Tuple.Create("Databases", "Databases", 75),
         Tuple.Create("Errors", "Errors", 55),

@@ -50,13 +50,16 @@ Partial Public Class FrmTest
 
             ' Folder holds the display name; NewFolderRow falls back to GetBackupName(Path) when
             ' it is blank.
-            Setting.ListOfFolder.Add(New ClsFolder With {.Folder = GetBackupName(folderPath), .Path = folderPath})
+            Dim Added As New ClsFolder With {.Folder = GetBackupName(folderPath), .Path = folderPath}
+            Setting.ListOfFolder.Add(Added)
 
             'persist first and only refresh the lists once the write succeeded,
             'so a write error is not masked behind a partially refreshed view.
+            'A folder that could not be saved is taken out of the list again.
             Try
                 Write()
             Catch ex As Exception
+                Setting.ListOfFolder.Remove(Added)
                 MessageBox.Show(ex.Message, "Add folder", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 Return
             End Try

@@ -178,11 +178,14 @@ Partial Public Class FrmTest
 
         Dim CopiedBytes As Long = 0
         Dim LastReportedPercent As Integer = -1
+        ' Copying fills progress up to where the next step starts: 45 when databases follow
+        ' (they fill 45 to 80), else 80, where compressing starts.
+        Dim CopyEnd As Integer = If(Job.SQL, 45, 80)
         Dim ReportProgress As Action(Of Long, Long) =
             Sub(Copied As Long, Total As Long)
-                ' Math.Min caps the value at 100, because files can grow after sizing. For
-                ' example, 512 MB of 2048 MB gives 25.
-                Dim Percent As Integer = CInt(Math.Min(100, (Copied * 100) \ Total))
+                ' Math.Min caps the value at CopyEnd, because files can grow after sizing. For
+                ' example, 512 MB of 2048 MB without databases gives 20.
+                Dim Percent As Integer = CInt(Math.Min(CopyEnd, (Copied * CopyEnd) \ Total))
                 ' Progress is called per 1 MB chunk, so the UI is updated only when the whole
                 ' percent changes.
                 If Percent <> LastReportedPercent Then
