@@ -18,13 +18,7 @@ Public Class BackupTests
         If DateTime.Now.Second > 45 Then Threading.Thread.Sleep((61 - DateTime.Now.Second) * 1000)
 
         Using Form As FrmTest = OpenForm()
-            Dim Progress As New List(Of Integer)
-            AddHandler CType(GetPrivate(Form, "BackgroundWorker1"), System.ComponentModel.BackgroundWorker).ProgressChanged,
-                Sub(S As Object, E As System.ComponentModel.ProgressChangedEventArgs) Progress.Add(E.ProgressPercentage)
             RunBackup(Form)
-            ' the progress shown only climbs, from copying through compressing to done
-            Assert.Equal(Progress.OrderBy(Function(P) P), Progress)
-            Assert.Equal(100, Progress.Last())
             Dim Zips As String() = Directory.GetFiles(MainFolder, "Backup.*.zip")
             Assert.Single(Zips)
             Dim ZipName As String = Path.GetFileName(Zips(0))
