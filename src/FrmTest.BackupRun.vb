@@ -414,7 +414,7 @@ Partial Public Class FrmTest
             Directory.CreateDirectory(SqlTempFolder)
 
             Dim conStr As String = MDL.BuildCon(Job.SQLServer, Job.SQLUser, Job.SQLPass)
-            Dim Databases As List(Of String) = MDL.GetListData(conStr)
+            Dim Databases As List(Of String) = MDL.GetDatabaseNames(conStr)
             LogBackupActivity("Databases count : " & CStr(Databases.Count), False)
 
             Dim Done As Integer = 0

@@ -111,11 +111,11 @@ Partial Public Class FrmTest
 
     Private Sub LogBackupActivity(Message As String, Optional IsError As Boolean = False)
         Try
-            Dim sw As DateTime = DateTime.Now
+            Dim logTime As DateTime = DateTime.Now
             ' The file name and the line share one timestamp, so a line written at midnight lands
             ' in the file for its own date.
-            Dim line As String = sw.ToString("yyyy-MM-dd HH:mm:ss", Inv) & "  [" & If(IsError, "ERROR", "INFO ") & "]  " & Message
-            Dim logFile As String = Path.Combine(MDL.LogFolder, "Backup." & sw.ToString("yyyy-MM-dd", Inv) & ".log")
+            Dim line As String = logTime.ToString("yyyy-MM-dd HH:mm:ss", Inv) & "  [" & If(IsError, "ERROR", "INFO ") & "]  " & Message
+            Dim logFile As String = Path.Combine(MDL.LogFolder, "Backup." & logTime.ToString("yyyy-MM-dd", Inv) & ".log")
             SyncLock LogLock
                 File.AppendAllText(logFile, line & Environment.NewLine, Encoding.UTF8)
             End SyncLock
@@ -124,7 +124,7 @@ Partial Public Class FrmTest
     End Sub
 
     Private Sub WriteBackupSummary(Summary As ClsBackupSummary)
-        Dim sp As String = Path.Combine(MDL.LogFolder, "Backup.History.csv")
+        Dim historyFile As String = Path.Combine(MDL.LogFolder, "Backup.History.csv")
         ' The field order must match the header written below.
         Dim row As String = String.Join(",",
             Summary.StartTime.ToString("yyyy-MM-dd HH:mm:ss", Inv),
@@ -140,8 +140,8 @@ Partial Public Class FrmTest
                 SyncLock LogLock
                     ' The existence check and the header sit inside the lock, so two writers
                     ' cannot both add a header.
-                    If Not File.Exists(sp) Then File.AppendAllText(sp, "Start,End,DurationSec,Folders,Databases,Errors,ZipSizeMB,Result" & Environment.NewLine, Encoding.UTF8)
-                    File.AppendAllText(sp, row & Environment.NewLine, Encoding.UTF8)
+                    If Not File.Exists(historyFile) Then File.AppendAllText(historyFile, "Start,End,DurationSec,Folders,Databases,Errors,ZipSizeMB,Result" & Environment.NewLine, Encoding.UTF8)
+                    File.AppendAllText(historyFile, row & Environment.NewLine, Encoding.UTF8)
                 End SyncLock
                 Exit Sub
             Catch ex As Exception

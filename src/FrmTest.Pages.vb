@@ -66,7 +66,7 @@ Partial Public Class FrmTest
 
             'Remake the lists via a full rebind so every row is rebuilt from the
             'current Setting after the add
-            GetData()
+            LoadSettings()
         End Using
     End Sub
 
@@ -173,8 +173,8 @@ Partial Public Class FrmTest
         lblSize.TextAlign = ContentAlignment.MiddleRight
 
         'Icon-only remove button.
-        Dim LinkDelete As New IconBox With {.Glyph = "cross", .Role = "muted", .Size = New Size(28, 28), .GlyphScale = 0.5F, .Cursor = Cursors.Hand}
-        AddHandler LinkDelete.Click, Sub()
+        Dim RemoveBtn As New IconBox With {.Glyph = "cross", .Role = "muted", .Size = New Size(28, 28), .GlyphScale = 0.5F, .Cursor = Cursors.Hand}
+        AddHandler RemoveBtn.Click, Sub()
                                          ' The lambda captures this row's own ClsFolder instance,
                                          ' which RemoveFolder removes by reference.
                                          RemoveFolder(F)
@@ -189,9 +189,9 @@ Partial Public Class FrmTest
         AddHandler lblName.DoubleClick, OpenFolder
         AddHandler lblPath.DoubleClick, OpenFolder
 
-        Row.Controls.AddRange({Glyph, lblName, lblPath, lblSize, LinkDelete})
+        Row.Controls.AddRange({Glyph, lblName, lblPath, lblSize, RemoveBtn})
         AddHandler Row.Resize, Sub()
-                                   LayoutColumns(Row, {lblSize, LinkDelete}, 6, 2, {LinkDelete})
+                                   LayoutColumns(Row, {lblSize, RemoveBtn}, 6, 2, {RemoveBtn})
                                End Sub
 
         'register this row's size label so StartFolderSize can update it in place
@@ -223,7 +223,7 @@ Partial Public Class FrmTest
         End Try
         'Remake the lists via a full rebind so every row is rebuilt from the
         'current Setting, using BeginInvoke to avoid re-entering while still inside the row's click handler.
-        BeginInvoke(New Action(AddressOf GetData))
+        BeginInvoke(New Action(AddressOf LoadSettings))
     End Sub
 
     'open a folder in Explorer (shortcut on a folder row).
@@ -339,7 +339,7 @@ Partial Public Class FrmTest
                     .Cursor = Cursors.Hand
                 }
             Dim Glyph As New IconBox With {.Glyph = Dests(i).Item1, .Role = "accent", .Size = New Size(34, 34), .Location = New Point(0, 8)}
-            Dim lblLabel As Label = NewLabel(Dests(i).Item2, Nothing, 9.75, "semibold")
+            Dim lblName As Label = NewLabel(Dests(i).Item2, Nothing, 9.75, "semibold")
             Dim lblPath As Label = NewLabel("", "muted", 8.25, "")
             Dim lblState As Label = NewLabel("", "muted", 9, "semibold")
             lblState.TextAlign = ContentAlignment.MiddleRight
@@ -350,12 +350,12 @@ Partial Public Class FrmTest
             DestStateLabels(i) = lblState
 
             'click anywhere on a destination row -> jump to Settings to change it
-            For Each child As Control In New Control() {Row, lblLabel, lblPath, lblState}
+            For Each child As Control In New Control() {Row, lblName, lblPath, lblState}
                 AddHandler child.Click, AddressOf ShowSettings
                 child.Cursor = Cursors.Hand
             Next
 
-            Row.Controls.AddRange({Glyph, lblLabel, lblPath, lblState})
+            Row.Controls.AddRange({Glyph, lblName, lblPath, lblState})
             AddHandler Row.Resize, Sub()
                                        LayoutColumns(Row, {lblState}, 6, 2, {lblState})
                                    End Sub
@@ -563,12 +563,12 @@ Partial Public Class FrmTest
 
     'Folders page content: the "Folders to back up" card filling the page.
     Private Function BuildFoldersPage() As Control
-        Dim Hold As Panel = Nothing
-        Dim Page As Panel = NewPage("What to back up", "These folders are copied into every backup. Removing a folder here never deletes your files.", Hold)
+        Dim Body As Panel = Nothing
+        Dim Page As Panel = NewPage("What to back up", "These folders are copied into every backup. Removing a folder here never deletes your files.", Body)
 
         Dim Card As Control = BuildFoldersCard(PageFolderList, PageFolderCount, "Folders")
         Card.Dock = DockStyle.Fill
-        Hold.Controls.Add(Card)
+        Body.Controls.Add(Card)
 
         Return Page
     End Function
@@ -576,8 +576,8 @@ Partial Public Class FrmTest
     'history page content: the run grid up top, the selected run's details below.
     'Built from the shared controls (GridControlHistory / MemoHistoryDetails).
     Private Function BuildHistoryPage() As Control
-        Dim Hold As Panel = Nothing
-        Dim Page As Panel = NewPage("History", "Every backup — automatic or manual — with its result. Select one to see exactly what happened.", Hold)
+        Dim Body As Panel = Nothing
+        Dim Page As Panel = NewPage("History", "Every backup — automatic or manual — with its result. Select one to see exactly what happened.", Body)
 
         Dim Card As New RoundPanel() With {.Dock = DockStyle.Fill, .Padding = New Padding(12)}
         ' Setting Parent moves the shared designer controls into this card, so they live only here
@@ -593,17 +593,17 @@ Partial Public Class FrmTest
         ' top, the 10px gap sits below it, and the memo, brought to the front, fills what is left.
         MemoHistoryDetails.BringToFront()
 
-        Hold.Controls.Add(Card)
+        Body.Controls.Add(Card)
         Return Page
     End Function
 
     'SQL page content: a scrollable page with the "Microsoft SQL Server" card
     Private Function BuildSqlPage() As Control
-        Dim Hold As Panel = Nothing
-        Dim Page As Panel = NewPage("SQL Server", "Optional: also back up SQL Server databases. Leave it off if you don't use SQL Server.", Hold)
+        Dim Body As Panel = Nothing
+        Dim Page As Panel = NewPage("SQL Server", "Optional: also back up SQL Server databases. Leave it off if you don't use SQL Server.", Body)
 
         Dim Scroll As New XtraScrollableControl() With {.Dock = DockStyle.Fill, .AutoScroll = True}
-        Hold.Controls.Add(Scroll)
+        Body.Controls.Add(Scroll)
 
         Dim Host As New RoundPanel() With {.Location = New Point(0, 0)}
 
@@ -674,11 +674,11 @@ Partial Public Class FrmTest
     'Settings page content: the card holds the real backup/schedule/cleanup controls,
     'relocated here from the designer containers (same one-shared-control approach as the history page).
     Private Function BuildSettingsPage() As Control
-        Dim Hold As Panel = Nothing
-        Dim Page As Panel = NewPage("Settings", "Where backups are saved, how often they run, and how long they are kept.", Hold)
+        Dim Body As Panel = Nothing
+        Dim Page As Panel = NewPage("Settings", "Where backups are saved, how often they run, and how long they are kept.", Body)
 
         Dim Scroll As New XtraScrollableControl() With {.Dock = DockStyle.Fill, .AutoScroll = True}
-        Hold.Controls.Add(Scroll)
+        Body.Controls.Add(Scroll)
 
         Dim Host As New RoundPanel() With {.Location = New Point(0, 0)}
 

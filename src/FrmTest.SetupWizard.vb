@@ -26,7 +26,7 @@ Partial Public Class FrmTest
     Private Sub BuildSetupWizard()
         'icon of the program at the top
         WizardPanel = New Panel() With {.Dock = DockStyle.Fill, .Tag = "page", .Visible = False}
-        Dim welderLogo As New PictureBox() With {
+        Dim logo As New PictureBox() With {
             .Image = New System.Drawing.Icon(My.Resources.MiveNix, 64, 64).ToBitmap(),
             .SizeMode = PictureBoxSizeMode.Zoom
         }
@@ -61,7 +61,7 @@ Partial Public Class FrmTest
         AddHandler BtnWizNext.Click, AddressOf WizNext_Click
 
         WizardPanel.Controls.AddRange(New System.Windows.Forms.Control() _
-                                      {welderLogo, heading, intro, WizStepBar, pagesHost, skipLink,
+                                      {logo, heading, intro, WizStepBar, pagesHost, skipLink,
                                        WizError, BtnWizBack, BtnWizNext})
         AddHandler WizardPanel.Resize, AddressOf LayoutSetupWizard
         ' The wizard is dynamically generated with custom controls, we need to restyle it to conform to the new UI style.
@@ -167,11 +167,11 @@ Partial Public Class FrmTest
 
     'saving the settings, creating backup folder and runs the first backup
     Private Sub FinishSetup()
-        Dim B As String = WizPath.Text.Trim
+        Dim BackupFolder As String = WizPath.Text.Trim
         Try
             ' CreateDirectory creates any missing parent folders and does nothing if the folder
             ' already exists.
-            System.IO.Directory.CreateDirectory(B)
+            System.IO.Directory.CreateDirectory(BackupFolder)
             'if there is an error, go back to folder selections
         Catch ex As Exception
             ' The failing path belongs to step 1, so the user is sent back there to change it.
@@ -180,7 +180,7 @@ Partial Public Class FrmTest
             WizError.Text = "Could not create the backup folder: " & ex.Message
             Exit Sub
         End Try
-        Setting.FolderBackup = B
+        Setting.FolderBackup = BackupFolder
         ' Loaded settings may have no folder list yet.
         If Setting.ListOfFolder Is Nothing Then Setting.ListOfFolder = New List(Of ClsFolder)
         'getting the folder name from the selected folder by the users
@@ -221,7 +221,7 @@ Partial Public Class FrmTest
         End Try
         'Hide the wizard and make the main screen
         HideSetupWizard()
-        GetData()
+        LoadSettings()
         ApplyStartWithWindows()
         ShowPage("Home")
         LogBackupActivity("Setup completed : " & Setting.FolderBackup & " ; " &
@@ -312,7 +312,7 @@ Partial Public Class FrmTest
         ' empty. It has the same form as DriveInfo.Name, so the two can be compared directly.
         Dim SystemDrive As String = System.IO.Path.GetPathRoot(If(Environment.SystemDirectory = "", "/", Environment.SystemDirectory))
 
-        Dim Spare As New List(Of Tuple(Of String, String, String, Double, String))
+        Dim CloudDrives As New List(Of Tuple(Of String, String, String, Double, String))
         Dim ExternalDrives As New List(Of Tuple(Of String, String, String, Double, String))
         Dim OtherDisks As New List(Of Tuple(Of String, String, String, Double, String))
         Dim CurrentSystemDrive As New List(Of Tuple(Of String, String, String, Double, String))
@@ -365,13 +365,13 @@ Partial Public Class FrmTest
             Dim Card As Tuple(Of String, String, String, Double, String) = Tuple.Create(Of String, String, String, Double, String)(
                                    "cloud", "OneDrive", "Copy to the cloud", -1.0,
                                    System.IO.Path.Combine(OneDrive, "GarroTix Backup"))
-            Spare.Add(Card)
+            CloudDrives.Add(Card)
         End If
         ' The order is other fixed disks, then USB drives, then OneDrive, then the Windows disk,
         ' then disks with too little space. Only the first four are shown as cards, so this order
         ' decides which drives are dropped first.
         Return OtherDisks.Concat(ExternalDrives).
-            Concat(Spare).Concat(CurrentSystemDrive).Concat(FullDrives).ToList
+            Concat(CloudDrives).Concat(CurrentSystemDrive).Concat(FullDrives).ToList
 
     End Function
 
@@ -596,8 +596,8 @@ Partial Public Class FrmTest
         WizHours.Value = 2 ' every two hours
         Dim everyLabel As Label = NewLabel("every", "muted", 10.0F, "")
         everyLabel.TextAlign = ContentAlignment.MiddleRight
-        Dim everyLabel2 As Label = NewLabel("hours", "muted", 10.0F, "")
-        OptHours.Controls.AddRange(New Control() {RadioHours, hoursNote, everyLabel, WizHours, everyLabel2})
+        Dim hoursLabel As Label = NewLabel("hours", "muted", 10.0F, "")
+        OptHours.Controls.AddRange(New Control() {RadioHours, hoursNote, everyLabel, WizHours, hoursLabel})
 
         ' This is set before the handlers are attached, so UpdateScheduleCards is called
         ' explicitly below to draw the initial state.

@@ -142,7 +142,7 @@ Partial Public Class FrmTest
         RefreshHomeStatus()
     End Sub
 
-    Private Sub FrmMain_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub FrmTest_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         BackgroundWorker1.WorkerReportsProgress = True
         Icon = My.Resources.MiveNix
         ' Build the tray icon at the system small-icon size so the tray does not scale down the
@@ -151,7 +151,7 @@ Partial Public Class FrmTest
 
         SetupHistoryGrid()
         BuildShell()
-        GetData()
+        LoadSettings()
         ApplyTheme(MDL.Setting.DarkMode)
         ' Start-with-Windows is applied only once a main backup folder is set, since there is
         ' nothing to schedule before then.
@@ -192,7 +192,7 @@ Partial Public Class FrmTest
         Return My.Application.CommandLineArgs.Any(Function(A) String.Equals(A, StartupArgument, StringComparison.OrdinalIgnoreCase))
     End Function
 
-    Private Sub Test_FormClosing(sender As Object, e As FormClosingEventArgs) Handles MyBase.FormClosing
+    Private Sub FrmTest_FormClosing(sender As Object, e As FormClosingEventArgs) Handles MyBase.FormClosing
         ' the X only hides the app to the tray so backups keep running. A real quit goes through "Exit" in the tray menu / Quit nav.
         If e.CloseReason = System.Windows.Forms.CloseReason.UserClosing Then
             e.Cancel = True
@@ -222,7 +222,7 @@ Partial Public Class FrmTest
              MessageBoxIcon.Warning, MessageBoxDefaultButton.Button2) = DialogResult.Yes
     End Function
 
-    Private Sub Test_Resize(sender As Object, e As EventArgs) Handles MyBase.Resize
+    Private Sub FrmTest_Resize(sender As Object, e As EventArgs) Handles MyBase.Resize
         Try
             If WindowState = FormWindowState.Minimized Then HideToTray()
         Catch ex As Exception

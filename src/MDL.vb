@@ -89,7 +89,7 @@ Public Module MDL
     ''' <summary>
     ''' The databases a backup run saves: online ones, never tempdb (BACKUP DATABASE refuses it).
     ''' </summary>
-    Public Function GetListData(ConStr As String) As List(Of String)
+    Public Function GetDatabaseNames(ConStr As String) As List(Of String)
         Dim Names As New List(Of String)
         Using Con As New SqlConnection(ConStr)
             Con.Open()

@@ -135,7 +135,7 @@ Public Class BackupTests
             Assert.Contains("<SQLPass>dpapi:", Xml)
 
             MDL.Setting = Nothing
-            CallPrivate(Form, "GetData")
+            CallPrivate(Form, "LoadSettings")
             Assert.Equal("Secret-123", MDL.Setting.SQLPass)
             Assert.Equal(Path.Combine(Root, "Docs"), MDL.Setting.ListOfFolder.Single().Path)
         End Using
