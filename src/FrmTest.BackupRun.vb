@@ -21,7 +21,7 @@ Partial Public Class FrmTest
                 If Summary.ErrorsCount = 0 Then
                     ShowNotify("GarroTix Backup", "Backup completed successfully.", ToolTipIcon.Info)
                 Else
-                    ShowNotify("GarroTix Backup", "Backup completed with " & CStr(Summary.ErrorsCount) & " problem(s). Open the app to see what was not backed up.", ToolTipIcon.Warning)
+                    ShowNotify("GarroTix Backup", "Backup completed with " & Summary.ErrorsCount & " problem(s). Open the app to see what was not backed up.", ToolTipIcon.Warning)
                 End If
             Else
                 LastFailedAttempt = DateTime.Now
@@ -33,8 +33,8 @@ Partial Public Class FrmTest
                 Else
                     Reason = "The backup could not be completed."
                 End If
-                ' The next try is the failure time plus RetryDelay, e.g. a failure at 14:10 with a
-                ' 30-minute delay shows 14:40.
+                ' The next try is the failure time plus RetryDelay, e.g. a failure at 14:10 with the
+                ' 15-minute delay shows 14:25.
                 Dim NextTry As String = LastFailedAttempt.Add(RetryDelay).ToString("HH:mm")
                 LogBackupActivity("Next automatic retry at " & NextTry, False)
                 ShowNotify("Backup failed", Reason & Environment.NewLine &
@@ -136,10 +136,10 @@ Partial Public Class FrmTest
             End If
             Summary.EndTime = DateTime.Now
             If Summary.SkippedFiles > 0 Then
-                LogBackupActivity(CStr(Summary.SkippedFiles) & " system/temporary file(s) were not included (normal).", False)
+                LogBackupActivity(Summary.SkippedFiles & " system/temporary file(s) were not included (normal).", False)
             End If
             ' The line is logged as an error unless the result is SUCCESS.
-            LogBackupActivity("========== Backup Finished : " & Summary.ResultText & " (errors: " & CStr(Summary.ErrorsCount) & ") ==========", Summary.ResultText <> "SUCCESS")
+            LogBackupActivity("========== Backup Finished : " & Summary.ResultText & " (errors: " & Summary.ErrorsCount & ") ==========", Summary.ResultText <> "SUCCESS")
             WriteBackupSummary(Summary)
             CurrentSummary = Nothing
         End Try
@@ -156,7 +156,7 @@ Partial Public Class FrmTest
     Private Sub CopySources(ByVal Job As BackupJob, ByVal WorkFolder As String, ByVal Summary As ClsBackupSummary)
         If Job.Folders.Count = 0 Then Return
 
-        LogBackupActivity("Folders count : " & CStr(Job.Folders.Count), False)
+        LogBackupActivity("Folders count : " & Job.Folders.Count, False)
         SetProgress(0, "Calculating size...")
         ' Destinations and the work folder are excluded so that a source containing the backup
         ' folder does not copy earlier archives, or this run's own work folder, into itself.
@@ -415,7 +415,7 @@ Partial Public Class FrmTest
 
             Dim conStr As String = MDL.BuildCon(Job.SQLServer, Job.SQLUser, Job.SQLPass)
             Dim Databases As List(Of String) = MDL.GetDatabaseNames(conStr)
-            LogBackupActivity("Databases count : " & CStr(Databases.Count), False)
+            LogBackupActivity("Databases count : " & Databases.Count, False)
 
             Dim Done As Integer = 0
             For Each Db As String In Databases
@@ -560,7 +560,7 @@ Partial Public Class FrmTest
                 Return
             End If
             Dim CutOff As Date = Date.Today.AddDays(-Job.KeepDays)
-            LogBackupActivity("Retention : removing backups older than " & CutOff.ToString("yyyy-MM-dd", Inv) & " (" & CStr(Job.KeepDays) & " days)", False)
+            LogBackupActivity("Retention : removing backups older than " & CutOff.ToString("yyyy-MM-dd", Inv) & " (" & Job.KeepDays & " days)", False)
             ' Paths are normalized before Distinct, so a location entered twice is pruned once.
             ' Unrooted paths are ignored.
             Dim Locations = {Job.FolderBackup, Job.FolderBackup2, Job.CloudFolderPath}.
@@ -568,14 +568,14 @@ Partial Public Class FrmTest
                             Select(Function(F) NormalizeDir(F)).
                             Distinct(StringComparer.OrdinalIgnoreCase)
             For Each Location As String In Locations
-                DeleteOldItems(Location, "^Backup\.(\d{4}-\d{2}-\d{2})(?:_\d{4})?(?:_\d+)?\.zip$", False, CutOff, 3, True)
+                DeleteOldItems(Location, "^Backup\.(\d{4}-\d{2}-\d{2})(?:_\d{4})?(?:_\d+)?\.zip$", False, CutOff, MinBackupsToKeep, True)
             Next
             ' Date-named backup folders and SQLDATA folders in the main folder are also pruned
             ' past the cutoff.
             DeleteOldItems(Job.FolderBackup, "^Backup\.(\d{4}-\d{2}-\d{2})$", True, CutOff, 0, False)
             DeleteOldItems(Job.FolderBackup, "^Backup\.SQLDATA\.(\d{4}-\d{2}-\d{2})$", True, CutOff, 0, False)
             If Job.SQL AndAlso Not String.IsNullOrWhiteSpace(Job.SQLBackPath) Then
-                DeleteOldItems(Job.SQLBackPath, "^SPB_.+_(\d{4}-\d{2}-\d{2})_\d{4}\.bak$", False, CutOff, 3, False)
+                DeleteOldItems(Job.SQLBackPath, "^SPB_.+_(\d{4}-\d{2}-\d{2})_\d{4}\.bak$", False, CutOff, MinBackupsToKeep, False)
             End If
         Catch ex As Exception
             LogBackupActivity("Retention error : " & ex.Message, True)

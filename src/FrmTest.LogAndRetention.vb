@@ -82,8 +82,7 @@ Partial Public Class FrmTest
             Dim deleteOlder As Boolean = grp.Key < Cutoff AndAlso Not keepDay.Contains(grp.Key)
             Dim overCapForDay As Boolean = ThinToDaily AndAlso grp.Key < Date.Today AndAlso grp.Count() > 1
             If deleteOlder Then
-                Dim victims = grp.Select(Function(X) X.Item1)
-                For Each p As String In victims.ToList()
+                For Each p As String In grp.Select(Function(X) X.Item1)
                     Try
                         ' A folder is removed with everything in it; a failure is logged and the
                         ' loop moves on to the next entry.

@@ -105,7 +105,7 @@ Partial Public Class FrmTest
                 If MDL.Setting.StartWithWindows Then
                     ' The path is quoted so that a folder with spaces still launches, and
                     ' /minimized starts the app in the tray.
-                    Key.SetValue(Application.ProductName, """" & Application.ExecutablePath & """ /minimized")
+                    Key.SetValue(Application.ProductName, """" & Application.ExecutablePath & """ " & StartupArgument)
                 ElseIf Key.GetValue(Application.ProductName) IsNot Nothing Then
                     Key.DeleteValue(Application.ProductName, False)
                 End If
@@ -125,7 +125,7 @@ Partial Public Class FrmTest
 
     Private Function GetScheduleTime() As TimeSpan
         Dim RunTime As TimeSpan
-        If Not TimeSpan.TryParse(MDL.Setting.EveryOrAt, CultureInfo.InvariantCulture, RunTime) Then
+        If Not TimeSpan.TryParse(MDL.Setting.EveryOrAt, Inv, RunTime) Then
             RunTime = New TimeSpan(1, 0, 0)
         End If
         Return RunTime
@@ -260,7 +260,6 @@ Partial Public Class FrmTest
             End Using
         End Using
 
-        Dim Culture As CultureInfo = CultureInfo.InvariantCulture
         ' The file is read from the end backward, so Result is newest first and holds at most
         ' MaxHistoryRows rows. Callers rely on index 0 being the latest run.
         For I As Integer = Lines.Count - 1 To 0 Step -1
@@ -274,20 +273,20 @@ Partial Public Class FrmTest
             Dim StartTime As Date
             ' A leading byte order mark on the first line would otherwise break the fixed-format
             ' date parse.
-            If Not Date.TryParseExact(Cells(0).Trim(ChrW(65279)), "yyyy-MM-dd HH:mm:ss", Culture, DateTimeStyles.None, StartTime) Then Continue For
+            If Not Date.TryParseExact(Cells(0).Trim(ChrW(65279)), "yyyy-MM-dd HH:mm:ss", Inv, DateTimeStyles.None, StartTime) Then Continue For
             Dim EndTime As Date
             ' An unreadable end time falls back to the start time, so the log lookup still covers
             ' the start second.
-            If Not Date.TryParseExact(Cells(1), "yyyy-MM-dd HH:mm:ss", Culture, DateTimeStyles.None, EndTime) Then EndTime = StartTime
+            If Not Date.TryParseExact(Cells(1), "yyyy-MM-dd HH:mm:ss", Inv, DateTimeStyles.None, EndTime) Then EndTime = StartTime
 
             Row.Start = StartTime
             Row.EndTime = EndTime
             ' A field that fails to parse leaves the value at 0 and does not drop the row.
-            Double.TryParse(Cells(2), NumberStyles.Float, Culture, Row.DurationSeconds)
+            Double.TryParse(Cells(2), NumberStyles.Float, Inv, Row.DurationSeconds)
             Integer.TryParse(Cells(3), Row.Folders)
             Integer.TryParse(Cells(4), Row.Databases)
             Integer.TryParse(Cells(5), Row.Errors)
-            Double.TryParse(Cells(6), NumberStyles.Float, Culture, Row.ZipSizeMB)
+            Double.TryParse(Cells(6), NumberStyles.Float, Inv, Row.ZipSizeMB)
             Row.Result = Cells(7).Trim()
             Result.Add(Row)
         Next
@@ -367,7 +366,6 @@ Partial Public Class FrmTest
 
     Private Function ReadLogLines(ByVal FromTime As Date, ByVal ToTime As Date) As List(Of String)
         Dim Result As New List(Of String)()
-        Dim Culture As CultureInfo = CultureInfo.InvariantCulture
         ' Log stamps have whole-second resolution, so the start is truncated. A start of
         ' 10:15:30.700 becomes 10:15:30, and a line stamped 10:15:30 is still included.
         FromTime = FromTime.AddTicks(-(FromTime.Ticks Mod TimeSpan.TicksPerSecond))
@@ -379,7 +377,7 @@ Partial Public Class FrmTest
         Do While DayDate <= ToTime.Date
             ' Distinct keeps a single folder from being read twice when both paths point to it.
             For Each LogFolder As String In LogFolders.Distinct(StringComparer.OrdinalIgnoreCase)
-                Dim LogPath As String = Path.Combine(LogFolder, "Backup." & DayDate.ToString("yyyy-MM-dd", Culture) & ".log")
+                Dim LogPath As String = Path.Combine(LogFolder, "Backup." & DayDate.ToString("yyyy-MM-dd", Inv) & ".log")
                 If Not File.Exists(LogPath) Then Continue For
                 Try
                     Using Fs As New FileStream(LogPath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
@@ -391,7 +389,7 @@ Partial Public Class FrmTest
                                 ' and lines without a stamp are not listed.
                                 If LineData.Length >= 19 Then
                                     Dim Stamp As Date
-                                    If Date.TryParseExact(LineData.Substring(0, 19), "yyyy-MM-dd HH:mm:ss", Culture, DateTimeStyles.None, Stamp) Then
+                                    If Date.TryParseExact(LineData.Substring(0, 19), "yyyy-MM-dd HH:mm:ss", Inv, DateTimeStyles.None, Stamp) Then
                                         If Stamp >= FromTime AndAlso Stamp <= ToTime Then Result.Add(LineData)
                                     End If
                                 End If

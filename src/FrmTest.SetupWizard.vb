@@ -140,8 +140,7 @@ Partial Public Class FrmTest
                     Exit Sub
                 End Try
             Case 1
-                Dim Folders As List(Of String) = WizSelectedFolders()
-                If Folders.Count = 0 Then
+                If WizSelectedFolders().Count = 0 Then
                     WizError.Text = "Choose at least one folder to back up."
                     Exit Sub
                 End If
@@ -338,7 +337,7 @@ Partial Public Class FrmTest
                                        If(IsUsb, "usb", "disk"),
                                        Label & " (" & DI.Name.TrimEnd("\"c) & ")",
                                        FormatBytes(DI.AvailableFreeSpace) & " free of " & FormatBytes(DI.TotalSize),
-                                       If(DI.TotalSize > 0, 1.0 - CDbl(DI.AvailableFreeSpace) / CDbl(DI.TotalSize), -1.0),
+                                       If(DI.TotalSize > 0, 1.0 - DI.AvailableFreeSpace / DI.TotalSize, -1.0),
                                        System.IO.Path.Combine(DI.RootDirectory.FullName, "GarroTix Backup"))
 
                 'Sort each drive into a group, disks that are nearly full go last

@@ -126,8 +126,7 @@ Partial Public Class FrmTest
                 MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> DialogResult.Yes Then Exit Sub
             ed.Text = ""
         Else
-            Dim dlg As New FolderBrowserDialog With {.Description = "Choose a folder for your backups"}
-            Using dlg
+            Using dlg As New FolderBrowserDialog With {.Description = "Choose a folder for your backups"}
                 ' Pre-select the current folder only if it still exists. Otherwise the dialog
                 ' opens at its default location.
                 If ed.Text <> "" AndAlso Directory.Exists(ed.Text) Then dlg.SelectedPath = ed.Text

@@ -11,8 +11,7 @@ Partial Class MyApplication
         ' Foreground activation is skipped because the form may be hidden in the tray, and
         ' ShowFromTray restores it instead.
         e.BringToForeground = False
-        Dim FormMain As FrmTest
-        FormMain = TryCast(Me.MainForm, FrmTest)
+        Dim FormMain As FrmTest = TryCast(Me.MainForm, FrmTest)
         If FormMain IsNot Nothing Then FormMain.ShowFromTray()
     End Sub
 
