@@ -72,7 +72,7 @@ Class ListRow
 End Class
 
 ''' Shared rendering base for the flat button variants (UserPaint control
-''' that clears to the parent's background color, exactly like the design).
+''' that clears to the parent's background color).
 Class FlatControl
     Inherits Control
     Protected Hover As Boolean
@@ -109,7 +109,7 @@ Class FlatControl
         Return If(Parent Is Nothing, UiTheme.Current.Bg, Parent.BackColor)
     End Function
 
-    ''' Center glyph (optional) + text as a group, exactly like the design.
+    ''' Center glyph (optional) + text as a group.
     Protected Sub DrawCenteredContent(ByVal G As Graphics, ByVal Glyph As String, ByVal GlyphSize As Single, ByVal Fnt As Font, ByVal Col As Color, ByVal Stroke As Single)
         G.TextRenderingHint = Drawing.Text.TextRenderingHint.ClearTypeGridFit
         Dim T As SizeF = G.MeasureString(Me.Text, Fnt)

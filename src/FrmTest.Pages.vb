@@ -4,21 +4,6 @@ Imports DevExpress.XtraEditors
 Partial Public Class FrmTest
     Inherits DevExpress.XtraEditors.XtraForm
 
-    'state for the dashboard redesign
-
-    'read-only folder lists on the Dashboard and Folders pages
-
-    'live backup destinations card on the dashboard
-
-    'dashboard "Recent backups" list
-
-    'a background size lookup per folder path; keeps the UI responsive.
-    'FolderSizePending keeps two lookups of the same path from running at once.
-
-    'the row-size labels to update per folder path when the size arrives
-
-    'setup wizard (full-screen panel used for first-run onboarding)
-
     Private Sub AddFolderClick()
         'one folder at a time: the operator picks a SINGLE folder (or a whole
         'disk/root) here, not a multi-select tree.

@@ -7,7 +7,7 @@ Imports Microsoft.Win32
 Partial Public Class FrmTest
     Inherits DevExpress.XtraEditors.XtraForm
 
-#Region "Tab Actions"
+#Region "Settings, schedule and tray"
     Private Sub LoadSettings()
         ' While this flag is set, the change handlers do not save. Otherwise filling each control
         ' would write settings that are only half loaded. Finally resets the flag even after an

@@ -5,22 +5,10 @@ Imports Microsoft.Win32
 Partial Public Class FrmTest
     Inherits DevExpress.XtraEditors.XtraForm
 
-#Region "Home - Start Backup Now"
-
-    'When the backup started, used to show how long it took
-    'The "Back up now" button on the Home page
-#End Region
-
 #Region "Setup wizard - new users"
 
     'A short 3 step setup. A new user lands here instead of the main screen and
     'is guided through choosing a backup location, the folders to back up and a schedule.
-
-    'Step 1 - backup location
-
-    'Step 2 - what to back up
-
-    'Step 3 - schedule
 
     'Builds the wizard panel. It is hidden until the program is set up.
     Private Sub BuildSetupWizard()
@@ -693,8 +681,6 @@ Partial Public Class FrmTest
     End Function
 
 #Region "Running a backup (the window, the tray and this PC)"
-
-    'Manages a running backup by preventing another backup from running
 
     'Starts a backup, or opens the setup when the program is not set up yet
     Private Sub BackupNowClick()

@@ -10,6 +10,7 @@ Partial Public Class FrmTest
     Inherits DevExpress.XtraEditors.XtraForm
 
     Private Shared ReadOnly Inv As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
+    ' Dev-folder exclusions, applied only while ChkSkipDevFolders is on.
     Private Shared ReadOnly DevFolders As String() = {".vs", "bin", "obj", "packages"}
     Private Shared ReadOnly LogLock As New Object()
 
@@ -27,6 +28,7 @@ Partial Public Class FrmTest
     Private RetryDelay As TimeSpan = TimeSpan.FromMinutes(15)
     Private MinRepeatInterval As TimeSpan = TimeSpan.FromMinutes(5)
     Private LastFailedAttempt As DateTime = DateTime.MinValue
+    'When the backup started, used to show how long it took
     Private RunStartedAt As DateTime = DateTime.MinValue
     Private HistoryRows As New List(Of ClsHistoryRow)
     Private HistoryColumns As Tuple(Of String, String, Integer)() = {
@@ -40,10 +42,12 @@ Partial Public Class FrmTest
     Private Pages As New Dictionary(Of String, Control)
     Private NavItems As New Dictionary(Of String, NavItem)
     Private CurrentPage As String = "Home"
+    'read-only folder lists on the Dashboard and Folders pages
     Private HomeFolderList As New XtraScrollableControl With {.AutoScroll = True}
     Private PageFolderList As New XtraScrollableControl With {.AutoScroll = True}
     Private HomeFolderCount As Label = NewLabel("", "link", 9.0F, "")
     Private PageFolderCount As Label = NewLabel("", "link", 9.0F, "")
+    'live backup destinations card on the dashboard
     ''' <summary>
     ''' VB arrays take an upper bound, so these hold three entries, indices 0 to 2, one for each
     ''' destination (local, second, cloud).
@@ -52,6 +56,10 @@ Partial Public Class FrmTest
     Private DestStateLabels(2) As Label
     Private DestShownPath(2) As String
     Private ProblemCache As New Dictionary(Of DateTime, String)
+    ' Folder-size cache: path -> byte count
+    'a background size lookup per folder path; keeps the UI responsive.
+    'FolderSizePending keeps two lookups of the same path from running at once.
+    'the row-size labels to update per folder path when the size arrives
     ''' <summary>
     ''' Windows paths are case-insensitive, so these keys compare ignoring case: C:\Data and c:\data
     ''' share one entry.
@@ -66,6 +74,7 @@ Partial Public Class FrmTest
     Private DriveCards As New List(Of DriveCard)
     Private SuggestChecks As New List(Of CheckEdit)
     Private WizExtraFolders As New List(Of String)
+    'Manages a running backup by preventing another backup from running
     Private BackupRunning As Boolean = False
     Private ExcludedDirs As New List(Of String)
 

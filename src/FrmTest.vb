@@ -93,9 +93,8 @@ Partial Public Class FrmTest
     ' Home page — recent backup runs + last failure
     Private RecentList As Panel
 
-    ' Folder-size cache: path -> byte count
-
     ' ── Setup wizard ───────────────────────────────────────────────────────
+    'setup wizard (full-screen panel used for first-run onboarding)
     Private WizardPanel As Panel
     Private WizStepBar As StepBar
     Private WizStep As Integer
@@ -126,8 +125,6 @@ Partial Public Class FrmTest
     Private Const MinFreeForBackup As Long = 5368709120L  ' 5 GB
 
     Private CurrentSummary As ClsBackupSummary
-
-    ' Dev-folder exclusions, applied only while ChkSkipDevFolders is on.
 
     ' ── Retention ────────────────────────────────────────────────────────────
     Private Const MinBackupsToKeep As Integer = 3

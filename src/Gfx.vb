@@ -41,7 +41,7 @@ Module Gfx
     ''' </summary>
     Private ReadOnly FontCache As New Dictionary(Of String, Font)
 
-    ''' Cached UI font pair mirroring the design system (Segoe UI / Semibold).
+    ''' Cached UI font pair (Segoe UI / Semibold).
     Public Function UiFont(ByVal Size As Single, Optional ByVal Weight As String = "") As Font
         ' Weight is matched case-sensitively, so "Semibold" gets the regular face, cached under
         ' its own key.
